@@ -555,7 +555,7 @@ CREATE TABLE IF NOT EXISTS app_settings (
                         inserted += Await command.ExecuteNonQueryAsync()
                     End Using
                 Next
-                Await transaction.CommitAsync()
+                transaction.Commit()
                 Return inserted
             End Using
         End Using

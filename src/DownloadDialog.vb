@@ -135,7 +135,9 @@ Partial Public Class DownloadDialog
     Private Sub BrowseFolder(sender As Object, e As EventArgs)
         Using dialog As New FolderBrowserDialog()
             dialog.Description = "Select where downloaded files should be saved"
+#If NETCOREAPP
             dialog.UseDescriptionForTitle = True
+#End If
             ' The picker opens at whatever folder is typed, and the text box changes only when the
             ' user confirms with OK.
             dialog.SelectedPath = _folderTextBox.Text

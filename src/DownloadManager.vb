@@ -95,7 +95,7 @@ Public Class DownloadManager
     ''' </summary>
     Public Async Function StopAsync() As Task
         If _dispatchTimer IsNot Nothing Then
-            Await _dispatchTimer.DisposeAsync()
+            _dispatchTimer.Dispose()
             _dispatchTimer = Nothing
         End If
 
@@ -464,7 +464,7 @@ Public Class DownloadManager
                 response.EnsureSuccessStatusCode()
                 ' A length already known from the probe wins over this response's Content-Length.
                 probe.TotalBytes = If(probe.TotalBytes, response.Content.Headers.ContentLength)
-                Using source = Await response.Content.ReadAsStreamAsync(cancellationToken)
+                Using source = Await response.Content.ReadAsStreamAsync()
                     ' Append mode places new bytes after any existing data, or creates the file if
                     ' it was just deleted.
                     Using destination As New IO.FileStream(partPath, IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.Read, 65536, True)
@@ -525,7 +525,7 @@ Public Class DownloadManager
             For index = 0 To segmentCount - 1
                 Dim partPath = IO.Path.Combine(tempFolder, $"segment_{index:00}.part")
                 Using segmentStream As New IO.FileStream(partPath, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read, 65536, True)
-                    Await segmentStream.CopyToAsync(destination, cancellationToken)
+                    Await segmentStream.CopyToAsync(destination, 81920, cancellationToken)
                 End Using
             Next
         End Using
@@ -551,17 +551,17 @@ Public Class DownloadManager
             request.Headers.Range = New RangeHeaderValue(segmentStart, endByte)
             Using response = Await _httpClient.SendAsync(request, HttpCompletionOption.ResponseHeadersRead, cancellationToken)
                 response.EnsureSuccessStatusCode()
-                Using source = Await response.Content.ReadAsStreamAsync(cancellationToken)
+                Using source = Await response.Content.ReadAsStreamAsync()
                     Using destination As New IO.FileStream(partPath, IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.Read, 65536, True)
                         Dim buffer = New Byte(65535) {}
                         Dim lastPersistAt = DateTime.UtcNow
                         Do
-                            Dim bytesRead = Await source.ReadAsync(buffer.AsMemory(0, buffer.Length), cancellationToken)
+                            Dim bytesRead = Await source.ReadAsync(buffer, 0, buffer.Length, cancellationToken)
                             If bytesRead = 0 Then
                                 Exit Do
                             End If
 
-                            Await destination.WriteAsync(buffer.AsMemory(0, bytesRead), cancellationToken)
+                            Await destination.WriteAsync(buffer, 0, bytesRead, cancellationToken)
                             ' Atomic because all segments add to the same counter concurrently.
                             Interlocked.Add(aggregate.TotalDownloaded, CLng(bytesRead))
 
@@ -595,12 +595,12 @@ Public Class DownloadManager
         End If
 
         Do
-            Dim bytesRead = Await source.ReadAsync(buffer.AsMemory(0, buffer.Length), cancellationToken)
+            Dim bytesRead = Await source.ReadAsync(buffer, 0, buffer.Length, cancellationToken)
             If bytesRead = 0 Then
                 Exit Do
             End If
 
-            Await target.WriteAsync(buffer.AsMemory(0, bytesRead), cancellationToken)
+            Await target.WriteAsync(buffer, 0, bytesRead, cancellationToken)
             transferred += bytesRead
 
             If DateTime.UtcNow - lastPersistAt >= TimeSpan.FromMilliseconds(450) Then

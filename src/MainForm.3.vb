@@ -187,6 +187,28 @@ Partial Public Class MainForm
         Return settingsForm
     End Function
 
+    ''' <summary>
+    ''' Lets the user pick a folder, starting at the one typed in the box, and writes the choice
+    ''' into the box only when the picker is confirmed with OK.
+    ''' </summary>
+    Private Sub BrowseFolderIntoTextBox(textBox As TextBox)
+        Using dialog As New FolderBrowserDialog()
+            dialog.Description = "Select a folder"
+            dialog.SelectedPath = textBox.Text
+            If dialog.ShowDialog(textBox.FindForm()) = DialogResult.OK Then
+                textBox.Text = dialog.SelectedPath
+            End If
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Stores both folders under the keys that LoadFolderSettingsAsync reads.
+    ''' </summary>
+    Private Async Function SaveDownloadSettingsAsync() As Task
+        Await _repository.SaveSettingAsync("download_folder", _downloadFolder)
+        Await _repository.SaveSettingAsync("temp_folder", _tempFolder)
+    End Function
+
     Private Sub UpdateStartButtonAppearance(hasActiveDownload As Boolean)
         If _startButton Is Nothing Then
             Return

@@ -154,7 +154,7 @@ Partial Public Class MainForm
             If dlg.ShowDialog(Me) = DialogResult.OK Then
                 ' Unlike the paste path, the file's lines are passed on as read, without trimming
                 ' or dropping blank lines.
-                Await ImportUrlsAsync(Await File.ReadAllLinesAsync(dlg.FileName), Nothing)
+                Await ImportUrlsAsync(File.ReadAllLines(dlg.FileName), Nothing)
             End If
         End Using
     End Sub

@@ -99,8 +99,7 @@ Partial Public Class MainForm
             _downloadFolder = newDownloadFolder
             _tempFolder = newTempFolder
 
-            Await _repository.SaveSettingAsync("download_folder", _downloadFolder)
-            Await _repository.SaveSettingAsync("temp_folder", _tempFolder)
+            Await SaveDownloadSettingsAsync()
             ' Only the temp folder is pushed to a running manager. The download folder is kept in
             ' the field and in the settings.
             If _manager IsNot Nothing Then Await _manager.SetTempFolderAsync(_tempFolder)

@@ -143,6 +143,14 @@ Partial Public Class MainForm
         ads.BringToFront()
     End Sub
 
+    ''' <summary>
+    ''' Once the ads window is closed, the main window takes the focus back.
+    ''' </summary>
+    Private Sub OnAdsFormClosed(sender As Object, e As FormClosedEventArgs)
+        RemoveHandler DirectCast(sender, Form).FormClosed, AddressOf OnAdsFormClosed
+        Activate()
+    End Sub
+
 #Region "Layout Builders"
 
     ''' <summary>
@@ -236,7 +244,9 @@ Partial Public Class MainForm
         _searchTextBox.Width = 190
         _searchTextBox.Height = 34
         _searchTextBox.BorderStyle = BorderStyle.FixedSingle
+#If NETCOREAPP
         _searchTextBox.PlaceholderText = "Search..."
+#End If
         _searchTextBox.Font = New Font("Segoe UI", 9.5)
         _searchTextBox.Margin = New Padding(0)
 
