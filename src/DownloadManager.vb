@@ -316,16 +316,20 @@ Public Class DownloadManager
                 Return
             End If
 
+            Dim storedFileName = item.FileName
             item.FileName = EnsureFileName(item)
             item.UpdatedAt = DateTime.UtcNow
             ' The file name is saved before any network traffic, so the list can show it while the
-            ' probe runs.
+            ' probe runs. A name that was not stored is blank again for the probe, so the server's
+            ' Content-Disposition name wins over the URL's, and the chosen name is saved.
             Await _repository.UpdateDownloadAsync(item)
+            If String.IsNullOrWhiteSpace(storedFileName) Then item.FileName = String.Empty
 
             Dim probe = Await ProbeDownloadAsync(item, cts.Token)
             item.SupportsResume = probe.SupportsRanges
             item.TotalBytes = probe.TotalBytes
             item.FileName = If(String.IsNullOrWhiteSpace(item.FileName), probe.SuggestedFileName, item.FileName)
+            If String.IsNullOrWhiteSpace(storedFileName) Then Await _repository.UpdateDownloadAsync(item)
             Await PersistRuntimeStateAsync(item.Id, DownloadStatus.Downloading, item.DownloadedBytes, item.TotalBytes, item.Progress, item.SupportsResume, Math.Max(item.Segments, 1), String.Empty)
 
             ' Example: a 50 MiB file whose server advertises byte ranges goes multi-part with 2

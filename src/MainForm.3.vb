@@ -276,6 +276,9 @@ Partial Public Class MainForm
             AddHandler _manager.DownloadsChanged, AddressOf MarkPendingRefresh
 
             Await _manager.InitializeAsync()
+            ' The dispatch timer starts scheduled links when their time comes and runs the
+            ' after-completion check.
+            _manager.Start()
             ' NumericUpDown throws if the value lies outside its Minimum and Maximum, which would
             ' land in the catch below.
             _concurrencyNumeric.Value = CDec(_manager.GetMaxConcurrent())

@@ -24,11 +24,16 @@ Partial Public Class MainForm
         ' awaiting; the Finally block turns it back on even if a step throws.
         If ctrl IsNot Nothing Then ctrl.Enabled = False
         Try
-            ' The start-all token is cancelled before the manager stops and every stored row is
-            ' paused; the ?. skips this when no token exists.
+            ' The start-all token is cancelled first; the ?. skips this when no token exists. Every
+            ' stored row is paused before the manager stops, so the dispatch pass that each stopped
+            ' download runs finds nothing left to start, and the dispatch timer is started again
+            ' for links scheduled later.
             _startAllCts?.Cancel()
-            If _manager IsNot Nothing Then Await _manager.StopAsync()
             If _repository IsNot Nothing Then Await _repository.PauseAllAsync()
+            If _manager IsNot Nothing Then
+                Await _manager.StopAsync()
+                _manager.Start()
+            End If
             _pendingRefresh = True
             Await ReloadAllAsync()
             _statusLabel.Text = "Stopped all downloads."
