@@ -1,0 +1,76 @@
+Imports System.Reflection
+
+''' <summary>
+''' Calls MainForm's own private steps, the way its handlers do, on a database in a temp folder.
+''' The form is created but not shown; the tests run under Xvfb.
+''' </summary>
+Public Class MainFormTests
+    Implements IDisposable
+
+    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "idmclone-tests-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _database As DatabaseService
+
+    Public Sub New()
+        Directory.CreateDirectory(_folder)
+        _database = New DatabaseService(Path.Combine(_folder, "idmclone.db"))
+        _database.InitializeAsync().Wait()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(_folder, True)
+    End Sub
+
+    Private Function NewForm() As MainForm
+        Dim form As New MainForm()
+        ' Without a message loop, awaits inside the form go on on the thread pool.
+        Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+        SetField(form, "_repository", _database)
+        Return form
+    End Function
+
+    Private Shared Function Field(form As MainForm, name As String) As Object
+        Return GetType(MainForm).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(form)
+    End Function
+
+    Private Shared Sub SetField(form As MainForm, name As String, value As Object)
+        GetType(MainForm).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(form, value)
+    End Sub
+
+    Private Shared Function RunAsync(form As MainForm, name As String) As Task
+        Return DirectCast(GetType(MainForm).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, Nothing), Task)
+    End Function
+
+    <Fact>
+    Public Async Function FolderSettingsGetDefaultsAndKeepWhatSettingsSaves() As Task
+        Using form = NewForm()
+            Await RunAsync(form, "LoadFolderSettingsAsync")
+            Assert.Equal(Field(form, "_defaultDownloadFolder"), Await _database.GetSettingAsync("download_folder"))
+            Assert.Equal(Field(form, "_defaultTempFolder"), Await _database.GetSettingAsync("temp_folder"))
+            SetField(form, "_downloadFolder", Path.Combine(_folder, "files"))
+            SetField(form, "_tempFolder", Path.Combine(_folder, "parts"))
+            Await RunAsync(form, "SaveDownloadSettingsAsync")
+        End Using
+        Using form = NewForm()
+            Await RunAsync(form, "LoadFolderSettingsAsync")
+            Assert.Equal(Path.Combine(_folder, "files"), Field(form, "_downloadFolder"))
+            Assert.Equal(Path.Combine(_folder, "parts"), Field(form, "_tempFolder"))
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function CardsAndSidebarShowTheCounts() As Task
+        Dim statuses = {DownloadStatus.Queued, DownloadStatus.Paused, DownloadStatus.Scheduled, DownloadStatus.Downloading,
+            DownloadStatus.Completed, DownloadStatus.Completed, DownloadStatus.Failed}
+        For Each status In statuses
+            Await _database.AddDownloadAsync(New DownloadItem With {.Url = "http://localhost/a", .FileName = "a", .OutputFolder = _folder, .Status = status})
+        Next
+        Using form = NewForm()
+            Await RunAsync(form, "ReloadAllAsync")
+            Dim texts = {"_totalCard", "_queuedCard", "_downloadingCard", "_completedCard", "_failedCard",
+                "_sidebarAllCount", "_sidebarQueuedCount", "_sidebarDownloadingCount", "_sidebarCompletedCount", "_sidebarFailedCount"}.
+                Select(Function(name) DirectCast(Field(form, name), Windows.Forms.Label).Text)
+            Assert.Equal({"7", "3", "1", "2", "1", "7", "3", "1", "2", "1"}, texts)
+            Assert.Equal("Page 1 / 1  |  7 links", DirectCast(Field(form, "_pageLabel"), Windows.Forms.Label).Text)
+        End Using
+    End Function
+End Class
