@@ -57,7 +57,7 @@ Public Class DatabaseService
     ''' <summary>
     ''' Reads columns by position, so every SELECT that feeds it must list the fourteen columns in
     ''' exactly the order used in GetByIdAsync, GetByIdsAsync, GetRunnableDownloadsAsync and
-    ''' GetPagedAsync. A NULL total_bytes reads as 0, a NULL scheduled_at as no value and a NULL
+    ''' GetPagedAsync. A NULL total_bytes or scheduled_at reads as no value and a NULL
     ''' error_message as String.Empty. The date columns are parsed from the round-trip text that
     ''' FillItemParameters and the update methods write.
     ''' </summary>
@@ -68,7 +68,7 @@ Public Class DatabaseService
             .FileName = reader.GetString(2),
             .OutputFolder = reader.GetString(3),
             .Status = CType(reader.GetInt32(4), DownloadStatus),
-            .TotalBytes = If(reader.IsDBNull(5), 0, reader.GetInt64(5)),
+            .TotalBytes = If(reader.IsDBNull(5), CType(Nothing, Long?), reader.GetInt64(5)),
             .DownloadedBytes = reader.GetInt64(6),
             .Progress = reader.GetDouble(7),
             .SupportsResume = reader.GetInt32(8) = 1,

@@ -50,6 +50,9 @@ Partial Public Class MainForm
         _grid.DefaultCellStyle.WrapMode = DataGridViewTriState.False
         _grid.AlternatingRowsDefaultCellStyle.BackColor = Color.FromArgb(249, 252, 252)
 
+        ' The item type is named before binding, so that Mono's grid finds the properties that the
+        ' columns' DataPropertyName values refer to.
+        _bindingSource.DataSource = GetType(DownloadItem)
         _grid.DataSource = _bindingSource
         ' This clears any columns already in the grid, so the grid ends up with exactly the ten
         ' columns below even if this method runs again.

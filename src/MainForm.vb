@@ -468,6 +468,23 @@ Partial Public Class MainForm
         stopAllButton.Image = LoadSvgIcon("stop-fill", 20, stopAllButton.ForeColor)
         actionRow.Controls.Add(stopAllButton)
 
+        ' Retry, Schedule, Open Folder and Refresh follow in the same blue style.
+        Dim retryButton = BuildTopBarActionButton("Retry", AddressOf RetrySelectedClick, "arrow-counterclockwise", 100)
+        retryButton.Image = LoadSvgIcon("arrow-counterclockwise", 20, retryButton.ForeColor)
+        actionRow.Controls.Add(retryButton)
+
+        Dim scheduleButton = BuildTopBarActionButton("Schedule", AddressOf ScheduleSelectedClick, "calendar-event", 128)
+        scheduleButton.Image = LoadSvgIcon("calendar-event", 20, scheduleButton.ForeColor)
+        actionRow.Controls.Add(scheduleButton)
+
+        Dim openFolderButton = BuildTopBarActionButton("Open Folder", AddressOf OpenFolderClick, "folder2-open", 146)
+        openFolderButton.Image = LoadSvgIcon("folder2-open", 20, openFolderButton.ForeColor)
+        actionRow.Controls.Add(openFolderButton)
+
+        Dim refreshButton = BuildTopBarActionButton("Refresh", AddressOf ManualRefreshClick, "arrow-clockwise", 116)
+        refreshButton.Image = LoadSvgIcon("arrow-clockwise", 20, refreshButton.ForeColor)
+        actionRow.Controls.Add(refreshButton)
+
         ' The paging buttons have no icon. With AutoSize off and matching Size and MinimumSize,
         ' they stay fixed 34 x 34 squares.
         _previousButton = BuildActionButton("<", AddressOf PreviousPageClick, Nothing)
@@ -513,6 +530,35 @@ Partial Public Class MainForm
             .Margin = New Padding(0)
         }
         topRow.Controls.Add(pagingRow)
+
+        ' --- Beside the paging controls: the inputs with their captions, then the status line ---
+        Dim fieldsRow As New TableLayoutPanel() With {
+            .Dock = DockStyle.Fill,
+            .ColumnCount = 6,
+            .RowCount = 1,
+            .Padding = New Padding(14, 0, 0, 0),
+            .Margin = New Padding(0)
+        }
+        For Each columnWidth In {130, 80, 90, 170, 160}
+            fieldsRow.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, columnWidth))
+        Next
+        fieldsRow.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
+        fieldsRow.RowStyles.Add(New RowStyle(SizeType.Absolute, 56))
+        fieldsRow.Controls.Add(BuildField("Filter", _filterCombo), 0, 0)
+        fieldsRow.Controls.Add(BuildField("Page size", _pageSizeCombo), 1, 0)
+        fieldsRow.Controls.Add(BuildField("Concurrency", _concurrencyNumeric), 2, 0)
+        fieldsRow.Controls.Add(BuildField("After completion", _afterCompleteCombo), 3, 0)
+        fieldsRow.Controls.Add(BuildField("Schedule time", _schedulePicker), 4, 0)
+        _statusLabel.Dock = DockStyle.Fill
+        _statusLabel.TextAlign = ContentAlignment.BottomLeft
+        _statusLabel.Padding = New Padding(0, 0, 0, 8)
+        _statusLabel.ForeColor = Color.FromArgb(55, 65, 81)
+        _statusLabel.Font = New Font("Segoe UI", 9, FontStyle.Regular)
+        fieldsRow.Controls.Add(_statusLabel, 5, 0)
+        topRow.Controls.Add(fieldsRow)
+        ' The filling row goes to the front of the docking order, so it takes what the paging
+        ' controls docked on the left leave.
+        fieldsRow.BringToFront()
 
         ' The action buttons go in the top row and the paging controls in the row below.
         bottom.Controls.Add(actionRow, 0, 0)

@@ -102,6 +102,7 @@ Public Class DownloadTests
         Await _manager.QueueDownloadsAsync({id})
         Dim failed = Await WaitForStatusAsync(id, DownloadStatus.Failed)
         Assert.Contains("404", failed.ErrorMessage)
+        Assert.Equal("Unknown", failed.TotalText)
 
         _server.Files("later.bin") = TestServer.MakeBytes(1000)
         Await _manager.RetryDownloadsAsync({id})
