@@ -549,9 +549,9 @@ Partial Public Class MainForm
         fieldsRow.Controls.Add(BuildField("Concurrency", _concurrencyNumeric), 2, 0)
         fieldsRow.Controls.Add(BuildField("After completion", _afterCompleteCombo), 3, 0)
         fieldsRow.Controls.Add(BuildField("Schedule time", _schedulePicker), 4, 0)
-        _statusLabel.Dock = DockStyle.Fill
-        _statusLabel.TextAlign = ContentAlignment.BottomLeft
-        _statusLabel.Padding = New Padding(0, 0, 0, 8)
+        ' The top margin sets the text level with the inputs, below their captions.
+        _statusLabel.AutoSize = True
+        _statusLabel.Margin = New Padding(0, 24, 0, 0)
         _statusLabel.ForeColor = Color.FromArgb(55, 65, 81)
         _statusLabel.Font = New Font("Segoe UI", 9, FontStyle.Regular)
         fieldsRow.Controls.Add(_statusLabel, 5, 0)
