@@ -1,17 +1,5 @@
 Public Class DatabaseTests
-    Implements IDisposable
-
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "idmclone-tests-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly _database As DatabaseService
-
-    Public Sub New()
-        Directory.CreateDirectory(_folder)
-        _database = New DatabaseService(Path.Combine(_folder, "idmclone.db"))
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(_folder, True)
-    End Sub
+    Inherits TempFolderTest
 
     <Fact>
     Public Async Function StartCreatesTheDatabaseAndKeepsSettings() As Task

@@ -3,12 +3,10 @@
 ''' over it, set up and started as MainForm.InitializeAsync does.
 ''' </summary>
 Public Class DownloadTests
-    Implements IDisposable
+    Inherits TempFolderTest
 
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "idmclone-tests-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly _downloads As String
     Private ReadOnly _temp As String
-    Private ReadOnly _database As DatabaseService
     Private ReadOnly _server As New TestServer()
     Private _manager As DownloadManager
 
@@ -16,7 +14,6 @@ Public Class DownloadTests
         _downloads = Path.Combine(_folder, "downloads")
         _temp = Path.Combine(_folder, "temp")
         Directory.CreateDirectory(_downloads)
-        _database = New DatabaseService(Path.Combine(_folder, "idmclone.db"))
         _database.InitializeAsync().Wait()
         _database.SaveSettingAsync("temp_folder", _temp).Wait()
         _manager = New DownloadManager(_database)
@@ -24,14 +21,11 @@ Public Class DownloadTests
         _manager.Start()
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         _manager.StopAsync().Wait()
         _server.Dispose()
         Threading.Thread.Sleep(300)
-        Try
-            Directory.Delete(_folder, True)
-        Catch
-        End Try
+        MyBase.Dispose()
     End Sub
 
     Private Async Function AddAsync(path As String, Optional fileName As String = "") As Task(Of Long)
@@ -51,6 +45,16 @@ Public Class DownloadTests
 
     Private Function WaitForStatusAsync(id As Long, status As DownloadStatus, Optional seconds As Integer = 30) As Task(Of DownloadItem)
         Return WaitForAsync(id, Function(item) item.Status = status, seconds)
+    End Function
+
+    ''' <summary>Starts a slow download in two segments and returns once its first bytes are stored.</summary>
+    Private Async Function StartSlowAsync(path As String) As Task(Of Long)
+        _server.Files(path) = TestServer.MakeBytes(4 * 1024 * 1024)
+        _server.DelayPerChunkMs = 40
+        Dim id = Await AddAsync(path)
+        Await _manager.QueueDownloadsAsync({id})
+        Await WaitForAsync(id, Function(item) item.DownloadedBytes > 0)
+        Return id
     End Function
 
     <Fact>
@@ -73,13 +77,9 @@ Public Class DownloadTests
 
     <Fact>
     Public Async Function PauseKeepsPartFilesAndResumeAsksOnlyForTheRest() As Task
-        _server.Files("slow.bin") = TestServer.MakeBytes(4 * 1024 * 1024)
-        _server.DelayPerChunkMs = 40
-        Dim id = Await AddAsync("slow.bin")
-        Await _manager.QueueDownloadsAsync({id})
-        Await WaitForAsync(id, Function(item) item.DownloadedBytes > 0)
+        Dim id = Await StartSlowAsync("slow.bin")
         Await _manager.PauseDownloadsAsync({id})
-        Dim paused = Await WaitForStatusAsync(id, DownloadStatus.Paused)
+        Await WaitForStatusAsync(id, DownloadStatus.Paused)
         Await Task.Delay(1000)
         Dim parts = Directory.GetFiles(Path.Combine(_temp, id.ToString()), "segment_*.part")
         Assert.Equal(2, parts.Length)
@@ -137,11 +137,7 @@ Public Class DownloadTests
 
     <Fact>
     Public Async Function DeleteRemovesRowAndTempParts() As Task
-        _server.Files("gone.bin") = TestServer.MakeBytes(4 * 1024 * 1024)
-        _server.DelayPerChunkMs = 40
-        Dim id = Await AddAsync("gone.bin")
-        Await _manager.QueueDownloadsAsync({id})
-        Await WaitForAsync(id, Function(item) item.DownloadedBytes > 0)
+        Dim id = Await StartSlowAsync("gone.bin")
         Assert.True(Directory.Exists(Path.Combine(_temp, id.ToString())))
 
         Await _manager.DeleteDownloadsAsync({id})

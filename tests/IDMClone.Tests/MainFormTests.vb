@@ -5,19 +5,10 @@ Imports System.Reflection
 ''' The form is created but not shown; the tests run under Xvfb.
 ''' </summary>
 Public Class MainFormTests
-    Implements IDisposable
-
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "idmclone-tests-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly _database As DatabaseService
+    Inherits TempFolderTest
 
     Public Sub New()
-        Directory.CreateDirectory(_folder)
-        _database = New DatabaseService(Path.Combine(_folder, "idmclone.db"))
         _database.InitializeAsync().Wait()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(_folder, True)
     End Sub
 
     Private Function NewForm() As MainForm
