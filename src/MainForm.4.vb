@@ -39,6 +39,9 @@ Partial Public Class MainForm
                 result = Await _repository.GetPagedAsync(filter, _pageIndex, _pageSize, search)
             End If
 
+            ' Mono's grid moves to the old position before it follows a shorter list, and throws
+            ' when that row is gone; a position still inside the list is kept.
+            If _bindingSource.Position >= result.Items.Count Then _bindingSource.Position = 0
             _bindingSource.DataSource = result.Items
             _pageLabel.Text = $"Page {result.PageIndex} / {result.TotalPages}  |  {result.TotalCount:N0} links"
             _totalCard.Text = stats.TotalCount.ToString("N0")

@@ -64,4 +64,25 @@ Public Class MainFormTests
             Assert.Equal("Page 1 / 1  |  7 links", DirectCast(Field(form, "_pageLabel"), Windows.Forms.Label).Text)
         End Using
     End Function
+
+    <Fact>
+    Public Async Function FilterThatLeavesFewerRowsThanTheSelectedRowStillUpdatesLabelAndCards() As Task
+        For Each status In Enumerable.Repeat(DownloadStatus.Completed, 10).Concat({DownloadStatus.Failed, DownloadStatus.Paused})
+            Await _database.AddDownloadAsync(New DownloadItem With {.Url = "http://localhost/a", .FileName = "a", .OutputFolder = _folder, .Status = status})
+        Next
+        Using form = NewForm()
+            ' As on a shown window, the grid binds to the list through the form's binding context.
+            DirectCast(Field(form, "_grid"), Windows.Forms.DataGridView).BindingContext = form.BindingContext
+            Await RunAsync(form, "ReloadAllAsync")
+            DirectCast(Field(form, "_bindingSource"), Windows.Forms.BindingSource).Position = 8
+            Await _database.AddDownloadAsync(New DownloadItem With {.Url = "http://localhost/b", .FileName = "b", .OutputFolder = _folder, .Status = DownloadStatus.Failed})
+            ' The guard makes the combo's own handler return at once, so the reload below is the one awaited.
+            SetField(form, "_isRefreshing", True)
+            DirectCast(Field(form, "_filterCombo"), Windows.Forms.ComboBox).SelectedItem = "Failed"
+            SetField(form, "_isRefreshing", False)
+            Await RunAsync(form, "ReloadAllAsync")
+            Assert.Equal("Page 1 / 1  |  2 links", DirectCast(Field(form, "_pageLabel"), Windows.Forms.Label).Text)
+            Assert.Equal("2", DirectCast(Field(form, "_failedCard"), Windows.Forms.Label).Text)
+        End Using
+    End Function
 End Class
