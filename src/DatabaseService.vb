@@ -83,7 +83,8 @@ Public Class DatabaseService
     ''' <summary>
     ''' Sets one status on many rows. Ids are de-duplicated and processed in chunks of 900, and each
     ''' chunk is updated with one IN statement; if that statement throws, the chunk is retried one
-    ''' id at a time and ids whose single update also throws are skipped. There is no transaction
+    ''' id at a time, and once every chunk has been tried the last error of such a single update is
+    ''' thrown, so the caller learns that some ids were not set. There is no transaction
     ''' around the chunks, so chunks already done stay written. scheduled_at is always overwritten
     ''' and becomes NULL when scheduledAt is not given; error_message is set to NULL only when
     ''' clearError is True.
@@ -94,6 +95,7 @@ Public Class DatabaseService
         Dim list = ids.Distinct().ToList()
         ' An empty id list returns before any connection is opened, so nothing changes.
         If list.Count = 0 Then Return
+        Dim singleError As Exception = Nothing
         Using connection = New SqliteConnection(_connectionString)
             Await connection.OpenAsync()
             ' Each statement carries at most 900 id parameters plus three others, which stays
@@ -138,12 +140,14 @@ Public Class DatabaseService
                                 command.Parameters.AddWithValue("@id", itemId)
                                 Await command.ExecuteNonQueryAsync()
                             End Using
-                        Catch
+                        Catch ex As Exception
+                            singleError = ex
                         End Try
                     Next
                 End If
             Next
         End Using
+        If singleError IsNot Nothing Then Throw singleError
     End Function
 
     ''' <summary>
@@ -322,7 +326,8 @@ Public Class DatabaseService
 
     ''' <summary>
     ''' Prepares the database in three ordered steps. It creates both tables if they are absent,
-    ''' moves every Downloading, Queued or Scheduled row to Paused, then writes the two settings.
+    ''' moves every Downloading, Queued or Scheduled row to Paused, then writes the two settings
+    ''' where they are missing.
     ''' Because of the status reset, GetRunnableDownloadsAsync returns nothing right after this
     ''' until some row is set to Queued or Scheduled again.
     ''' </summary>
@@ -377,9 +382,10 @@ CREATE TABLE IF NOT EXISTS app_settings (
                 Await command.ExecuteNonQueryAsync()
             End Using
             ' Each call opens a second connection through SaveSettingAsync while this one is still
-            ' open. The settings table already exists because the CREATE above ran first.
-            Await SaveSettingAsync("max_concurrent", "3")
-            Await SaveSettingAsync("post_action", "0")
+            ' open. The settings table already exists because the CREATE above ran first. Only a
+            ' setting that is not stored yet gets its default, so the user's own values survive.
+            If String.IsNullOrWhiteSpace(Await GetSettingAsync("max_concurrent")) Then Await SaveSettingAsync("max_concurrent", "3")
+            If String.IsNullOrWhiteSpace(Await GetSettingAsync("post_action")) Then Await SaveSettingAsync("post_action", "0")
         End Using
     End Function
 

@@ -171,10 +171,15 @@ Partial Public Class DownloadDialog
             Return
         End If
 
-        ' The folder is created before ResultItem is touched, so an exception here leaves the
-        ' entry unchanged. An existing folder is left as is, and missing parent folders are
-        ' created too.
-        IO.Directory.CreateDirectory(normalizedFolder)
+        ' The folder is created before ResultItem is touched, so a folder that cannot be created
+        ' leaves the entry unchanged and the dialog open for correction. An existing folder is
+        ' left as is, and missing parent folders are created too.
+        Try
+            IO.Directory.CreateDirectory(normalizedFolder)
+        Catch ex As Exception
+            MessageBox.Show(Me, ex.Message, "Validation", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Return
+        End Try
 
         ResultItem.Url = _urlTextBox.Text.Trim()
         ' An empty file name is kept as an empty string.

@@ -90,8 +90,9 @@ Public Class DownloadManager
     End Sub
 
     ''' <summary>
-    ''' Disposes the timer first so no new timer pass begins, then cancels every running download.
-    ''' Each canceled task catches the cancellation and writes Paused itself.
+    ''' Disposes the timer first so no new pass begins, then cancels every running download. Each
+    ''' canceled task catches the cancellation and writes Paused itself, and its own dispatch pass
+    ''' starts nothing until Start runs again.
     ''' </summary>
     Public Async Function StopAsync() As Task
         If _dispatchTimer IsNot Nothing Then
@@ -222,10 +223,9 @@ Public Class DownloadManager
     End Function
 
     ''' <summary>
-    ''' The order matters: pause first so running tasks stop appending to their part files, then
-    ''' delete the temp folders, then the rows. The pause only requests cancellation and does not
-    ''' wait for the tasks to end. DeleteArtifacts removes only the temp folder, not a completed
-    ''' destination file.
+    ''' The order matters: pause first so running tasks stop appending to their part files, wait
+    ''' until those tasks have ended and closed them, then delete the temp folders, then the rows.
+    ''' DeleteArtifacts removes only the temp folder, not a completed destination file.
     ''' </summary>
     Public Async Function DeleteDownloadsAsync(ids As IEnumerable(Of Long)) As Task
         Dim distinctIds = ids.Distinct().ToList()
@@ -234,6 +234,12 @@ Public Class DownloadManager
         End If
 
         Await PauseDownloadsAsync(distinctIds)
+        Do
+            SyncLock _activeLock
+                If Not distinctIds.Any(Function(id) _activeDownloads.ContainsKey(id)) Then Exit Do
+            End SyncLock
+            Await Task.Delay(100)
+        Loop
         Dim items = Await _repository.GetByIdsAsync(distinctIds)
         For Each item In items
             DeleteArtifacts(item)
@@ -245,10 +251,13 @@ Public Class DownloadManager
 
     ''' <summary>
     ''' Timer callbacks cannot return a Task, so this is fire-and-forget. Overlapping ticks are
-    ''' handled by the _isDispatching guard.
+    ''' handled by the _isDispatching guard, and a pass that throws is tried again on the next tick.
     ''' </summary>
     Private Async Sub DispatchTimerCallback(state As Object)
-        Await DispatchQueuedDownloadsAsync()
+        Try
+            Await DispatchQueuedDownloadsAsync()
+        Catch
+        End Try
     End Sub
 
     ''' <summary>
@@ -260,6 +269,11 @@ Public Class DownloadManager
         ' A pass that is already running makes this call return immediately instead of waiting.
         ' Any work it skips is picked up by the next tick, at most 1.5 seconds later.
         If Interlocked.Exchange(_isDispatching, 1) = 1 Then
+            Return
+        End If
+        ' A stopped manager starts nothing until Start creates the timer again.
+        If _dispatchTimer Is Nothing Then
+            Interlocked.Exchange(_isDispatching, 0)
             Return
         End If
 
@@ -313,7 +327,7 @@ Public Class DownloadManager
         Try
             Dim item = Await _repository.GetByIdAsync(downloadId)
             If item Is Nothing Then
-                Return
+                Exit Try
             End If
 
             Dim storedFileName = item.FileName
@@ -343,8 +357,8 @@ Public Class DownloadManager
             End If
 
             ' Progress is forced to 100. If the server never reported a length, the byte count
-            ' falls back to the value held in item.
-            Await PersistRuntimeStateAsync(item.Id, DownloadStatus.Completed, item.TotalBytes.GetValueOrDefault(item.DownloadedBytes), item.TotalBytes, 100, item.SupportsResume, item.Segments, String.Empty)
+            ' falls back to the count stored during the transfer.
+            Await PersistRuntimeStateAsync(item.Id, DownloadStatus.Completed, probe.TotalBytes.GetValueOrDefault(Await GetDownloadedBytesAsync(item.Id)), probe.TotalBytes, 100, item.SupportsResume, item.Segments, String.Empty)
         Catch ex As OperationCanceledException
             wasCanceled = True
         Catch ex As Exception
@@ -507,7 +521,7 @@ Public Class DownloadManager
             ' only its own range. They are added to the total up front, so progress starts at the
             ' amount already resumed.
             Dim existingLength = If(IO.File.Exists(partPath), Math.Min(New IO.FileInfo(partPath).Length, endByte - startByte + 1), 0L)
-            aggregate.TotalDownloaded += existingLength
+            Interlocked.Add(aggregate.TotalDownloaded, existingLength)
             tasks.Add(DownloadSegmentAsync(item, partPath, startByte, endByte, existingLength, totalBytes, aggregate, segmentCount, cancellationToken))
         Next
 
@@ -633,14 +647,15 @@ Public Class DownloadManager
     End Function
 
     ''' <summary>
-    ''' Keeps the counters from the row's last persisted state and records Failed together with the
-    ''' message.
+    ''' Keeps the counters, resume flag and segment count from the row's last persisted state and
+    ''' records Failed together with the message.
     ''' </summary>
     Private Async Function PersistFailureAsync(id As Long, message As String) As Task
         Dim downloadedBytes = Await GetDownloadedBytesAsync(id)
         Dim totalBytes = Await GetTotalBytesAsync(id)
         Dim progress = Await GetProgressAsync(id)
-        Await PersistRuntimeStateAsync(id, DownloadStatus.Failed, downloadedBytes, totalBytes, progress, True, 1, message)
+        Dim item = Await _repository.GetByIdAsync(id)
+        Await PersistRuntimeStateAsync(id, DownloadStatus.Failed, downloadedBytes, totalBytes, progress, item IsNot Nothing AndAlso item.SupportsResume, If(item Is Nothing, 1, item.Segments), message)
     End Function
 
     ''' <summary>

@@ -126,26 +126,33 @@ Partial Public Class MainForm
 
         AddHandler saveButton.Click,
             Sub()
-                ' Trimmed values go straight into the fields; a blank entry falls back to the
-                ' default and the text box is updated to show it.
-                _downloadFolder = downloadFolderTextBox.Text.Trim()
-                _tempFolder = tempFolderTextBox.Text.Trim()
+                ' Trimmed values are checked first; a blank entry falls back to the default and the
+                ' text box is updated to show it.
+                Dim downloadFolder = downloadFolderTextBox.Text.Trim()
+                Dim tempFolder = tempFolderTextBox.Text.Trim()
 
-                If String.IsNullOrWhiteSpace(_downloadFolder) Then
-                    _downloadFolder = _defaultDownloadFolder
-                    downloadFolderTextBox.Text = _downloadFolder
+                If String.IsNullOrWhiteSpace(downloadFolder) Then
+                    downloadFolder = _defaultDownloadFolder
+                    downloadFolderTextBox.Text = downloadFolder
                 End If
 
-                If String.IsNullOrWhiteSpace(_tempFolder) Then
-                    _tempFolder = _defaultTempFolder
-                    tempFolderTextBox.Text = _tempFolder
+                If String.IsNullOrWhiteSpace(tempFolder) Then
+                    tempFolder = _defaultTempFolder
+                    tempFolderTextBox.Text = tempFolder
                 End If
 
                 ' CreateDirectory makes any missing parent folders and leaves existing ones alone;
-                ' it runs before saving, so a path it rejects throws before the settings are
-                ' written and the dialog stays open.
-                Directory.CreateDirectory(_downloadFolder)
-                Directory.CreateDirectory(_tempFolder)
+                ' it runs before the fields change, so a path it rejects is reported, nothing is
+                ' saved and the dialog stays open.
+                Try
+                    Directory.CreateDirectory(downloadFolder)
+                    Directory.CreateDirectory(tempFolder)
+                Catch ex As Exception
+                    MessageBox.Show(settingsForm, ex.Message, "Setting", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    Return
+                End Try
+                _downloadFolder = downloadFolder
+                _tempFolder = tempFolder
 
                 SaveDownloadSettingsAsync()
 

@@ -202,7 +202,9 @@ Partial Public Class MainForm
 
         Await ReloadAllAsync()
 
-        If failedCount > 0 Then
+        If TypeOf runError Is OperationCanceledException Then
+            ' A stopped run keeps the "Stopped Start All." status set above.
+        ElseIf failedCount > 0 Then
             _statusLabel.Text = $"Started {startedCount:N0} link(s). Skipped {failedCount:N0} link(s) with errors."
         Else
             _statusLabel.Text = $"Started {startedCount:N0} pending link(s)."

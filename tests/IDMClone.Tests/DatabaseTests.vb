@@ -10,6 +10,13 @@ Public Class DatabaseTests
         Await _database.SaveSettingAsync("download_folder", "/a")
         Await _database.SaveSettingAsync("download_folder", "/b")
         Assert.Equal("/b", Await _database.GetSettingAsync("download_folder"))
+
+        ' A later start keeps what the user chose.
+        Await _database.SaveSettingAsync("max_concurrent", "7")
+        Await _database.SaveSettingAsync("post_action", "2")
+        Await _database.InitializeAsync()
+        Assert.Equal("7", Await _database.GetSettingAsync("max_concurrent"))
+        Assert.Equal("2", Await _database.GetSettingAsync("post_action"))
     End Function
 
     Private Async Function AddAsync(status As DownloadStatus, Optional name As String = "file.bin", Optional scheduledAt As DateTime? = Nothing) As Task(Of Long)

@@ -136,6 +136,77 @@ Public Class DownloadTests
     End Function
 
     <Fact>
+    Public Async Function ClosingStopsRunningLinksAndStartsNoOther() As Task
+        _server.Files("a.bin") = TestServer.MakeBytes(2000000)
+        _server.DelayPerChunkMs = 50
+        Await _manager.SetMaxConcurrentAsync(1)
+        Dim running = Await AddAsync("a.bin", "a.bin")
+        Dim waiting = Await AddAsync("a.bin", "b.bin")
+        Await _manager.QueueDownloadsAsync({running, waiting})
+        Await WaitForAsync(running, Function(item) item.DownloadedBytes > 0)
+
+        ' What OnFormClosing does.
+        Await _manager.StopAsync()
+        Await Task.Delay(3000)
+        Assert.Equal(DownloadStatus.Paused, (Await _database.GetByIdAsync(running)).Status)
+        Assert.Equal(DownloadStatus.Queued, (Await _database.GetByIdAsync(waiting)).Status)
+
+        _server.DelayPerChunkMs = 0
+        _manager.Start()
+        Await WaitForStatusAsync(waiting, DownloadStatus.Completed)
+    End Function
+
+    <Fact>
+    Public Async Function ALinkGoneBeforeItsTaskReadsItFreesItsSlot() As Task
+        _server.Files("next.bin") = TestServer.MakeBytes(1000)
+        Await _manager.SetMaxConcurrentAsync(1)
+        GetType(DownloadManager).GetMethod("LaunchDownload", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).
+            Invoke(_manager, {New DownloadItem With {.Id = 999}})
+        Dim id = Await AddAsync("next.bin")
+        Await _manager.QueueDownloadsAsync({id})
+        Await WaitForStatusAsync(id, DownloadStatus.Completed)
+    End Function
+
+    ''' <summary>Runs what is posted to it at once and keeps the first exception that comes out.</summary>
+    Private Class EscapeRecorder
+        Inherits Threading.SynchronizationContext
+        Public Escaped As Exception
+
+        Public Overrides Sub Post(callback As Threading.SendOrPostCallback, state As Object)
+            Try
+                callback(state)
+            Catch ex As Exception
+                Escaped = If(Escaped, ex)
+            End Try
+        End Sub
+    End Class
+
+    <Fact>
+    Public Async Function TimerPassThatFailsIsTriedAgain() As Task
+        _server.Files("back.bin") = TestServer.MakeBytes(1000)
+        Dim id = Await AddAsync("back.bin")
+        Await _manager.ScheduleDownloadsAsync({id}, DateTime.Now.AddSeconds(2))
+        ' The database cannot be opened for a while, as on a drive that went away.
+        Dim databasePath = Path.Combine(_folder, "idmclone.db")
+        Microsoft.Data.Sqlite.SqliteConnection.ClearAllPools()
+        File.Move(databasePath, databasePath & ".away")
+        Directory.CreateDirectory(databasePath)
+        ' A timer pass must keep the error inside its callback: the timer's thread has no context,
+        ' and there an error that leaves the callback ends the program.
+        Dim recorder As New EscapeRecorder()
+        Dim previous = Threading.SynchronizationContext.Current
+        Threading.SynchronizationContext.SetSynchronizationContext(recorder)
+        GetType(DownloadManager).GetMethod("DispatchTimerCallback", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).
+            Invoke(_manager, {Nothing})
+        Threading.SynchronizationContext.SetSynchronizationContext(previous)
+        Await Task.Delay(3500)
+        Directory.Delete(databasePath)
+        File.Move(databasePath & ".away", databasePath)
+        Assert.Null(recorder.Escaped)
+        Await WaitForStatusAsync(id, DownloadStatus.Completed)
+    End Function
+
+    <Fact>
     Public Async Function DeleteRemovesRowAndTempParts() As Task
         Dim id = Await StartSlowAsync("gone.bin")
         Assert.True(Directory.Exists(Path.Combine(_temp, id.ToString())))

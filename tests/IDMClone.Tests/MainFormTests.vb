@@ -48,6 +48,63 @@ Public Class MainFormTests
         End Using
     End Function
 
+    ''' <summary>Runs click while a timer closes each message box it opens, and returns their captions.</summary>
+    Private Shared Function ClickClosingMessageBoxes(click As Action) As List(Of String)
+        Dim captions As New List(Of String)()
+        Using timer As New Windows.Forms.Timer With {.Interval = 200}
+            AddHandler timer.Tick,
+                Sub()
+                    For Each box In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(form) form.GetType().Name = "MessageBoxForm").ToList()
+                        captions.Add(box.Text)
+                        box.Close()
+                    Next
+                End Sub
+            timer.Start()
+            click()
+        End Using
+        Return captions
+    End Function
+
+    <Fact>
+    Public Sub SettingsRefuseAFolderThatCannotBeMade()
+        Dim blocker = Path.Combine(_folder, "file")
+        File.WriteAllText(blocker, "")
+        Using form = NewForm()
+            SetField(form, "_downloadFolder", Path.Combine(_folder, "files"))
+            Dim dialog = DirectCast(GetType(MainForm).GetMethod("BuildSettingsDialog", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, Nothing), Windows.Forms.Form)
+            dialog.Controls.Find("downloadFolderTextBox", True).Single().Text = Path.Combine(blocker, "sub")
+            Dim save = DirectCast(dialog.AcceptButton, Windows.Forms.Button)
+            dialog.Show()
+            Assert.Equal({"Setting"}, ClickClosingMessageBoxes(AddressOf save.PerformClick))
+            Assert.Equal(Windows.Forms.DialogResult.None, dialog.DialogResult)
+            Assert.Equal(Path.Combine(_folder, "files"), Field(form, "_downloadFolder"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AddDialogRefusesWhatItCannotSave()
+        Dim blocker = Path.Combine(_folder, "file")
+        File.WriteAllText(blocker, "")
+        Using dialog As New DownloadDialog(Nothing, Path.Combine(blocker, "sub"))
+            Dim text = Function(name As String) DirectCast(GetType(DownloadDialog).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(dialog), Windows.Forms.TextBox)
+            Dim save = DirectCast(dialog.AcceptButton, Windows.Forms.Button)
+            dialog.Show()
+            Assert.Equal({"Validation"}, ClickClosingMessageBoxes(AddressOf save.PerformClick))
+            text("_urlTextBox").Text = "files/a.zip"
+            Assert.Equal({"Validation"}, ClickClosingMessageBoxes(AddressOf save.PerformClick))
+            text("_urlTextBox").Text = " http://localhost/a.zip "
+            Assert.Equal({"Validation"}, ClickClosingMessageBoxes(AddressOf save.PerformClick))
+            Assert.Equal(Windows.Forms.DialogResult.None, dialog.DialogResult)
+            Assert.Equal(String.Empty, dialog.ResultItem.Url)
+
+            text("_folderTextBox").Text = Path.Combine(_folder, "files")
+            save.PerformClick()
+            Assert.Equal(Windows.Forms.DialogResult.OK, dialog.DialogResult)
+            Assert.Equal("http://localhost/a.zip", dialog.ResultItem.Url)
+            Assert.True(Directory.Exists(Path.Combine(_folder, "files")))
+        End Using
+    End Sub
+
     <Fact>
     Public Async Function CardsAndSidebarShowTheCounts() As Task
         Dim statuses = {DownloadStatus.Queued, DownloadStatus.Paused, DownloadStatus.Scheduled, DownloadStatus.Downloading,
