@@ -111,8 +111,8 @@ Public Class DownloadTests
         Assert.Equal(_server.Files("later.bin"), File.ReadAllBytes(Path.Combine(_downloads, "later.bin")))
     End Function
 
-    <Fact>
-    Public Async Function StopAllPausesRunningAndWaitingLinks() As Task
+    ''' <summary>Queues two slow links under a limit of one and returns once the first has bytes stored.</summary>
+    Private Async Function StartOneWithOneWaitingAsync() As Task(Of Long())
         _server.Files("a.bin") = TestServer.MakeBytes(2000000)
         _server.DelayPerChunkMs = 50
         Await _manager.SetMaxConcurrentAsync(1)
@@ -120,6 +120,13 @@ Public Class DownloadTests
         Dim waiting = Await AddAsync("a.bin", "b.bin")
         Await _manager.QueueDownloadsAsync({running, waiting})
         Await WaitForAsync(running, Function(item) item.DownloadedBytes > 0)
+        Return {running, waiting}
+    End Function
+
+    <Fact>
+    Public Async Function StopAllPausesRunningAndWaitingLinks() As Task
+        Dim ids = Await StartOneWithOneWaitingAsync()
+        Dim running = ids(0), waiting = ids(1)
 
         ' What StopAllClick does.
         Await _database.PauseAllAsync()
@@ -137,13 +144,8 @@ Public Class DownloadTests
 
     <Fact>
     Public Async Function ClosingStopsRunningLinksAndStartsNoOther() As Task
-        _server.Files("a.bin") = TestServer.MakeBytes(2000000)
-        _server.DelayPerChunkMs = 50
-        Await _manager.SetMaxConcurrentAsync(1)
-        Dim running = Await AddAsync("a.bin", "a.bin")
-        Dim waiting = Await AddAsync("a.bin", "b.bin")
-        Await _manager.QueueDownloadsAsync({running, waiting})
-        Await WaitForAsync(running, Function(item) item.DownloadedBytes > 0)
+        Dim ids = Await StartOneWithOneWaitingAsync()
+        Dim running = ids(0), waiting = ids(1)
 
         ' What OnFormClosing does.
         Await _manager.StopAsync()

@@ -65,14 +65,18 @@ Public Class MainFormTests
         Return captions
     End Function
 
+    ''' <summary>A folder path below a file, which no folder can be created at.</summary>
+    Private Function UnmakeableFolder() As String
+        File.WriteAllText(Path.Combine(_folder, "file"), "")
+        Return Path.Combine(_folder, "file", "sub")
+    End Function
+
     <Fact>
     Public Sub SettingsRefuseAFolderThatCannotBeMade()
-        Dim blocker = Path.Combine(_folder, "file")
-        File.WriteAllText(blocker, "")
         Using form = NewForm()
             SetField(form, "_downloadFolder", Path.Combine(_folder, "files"))
             Dim dialog = DirectCast(GetType(MainForm).GetMethod("BuildSettingsDialog", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, Nothing), Windows.Forms.Form)
-            dialog.Controls.Find("downloadFolderTextBox", True).Single().Text = Path.Combine(blocker, "sub")
+            dialog.Controls.Find("downloadFolderTextBox", True).Single().Text = UnmakeableFolder()
             Dim save = DirectCast(dialog.AcceptButton, Windows.Forms.Button)
             dialog.Show()
             Assert.Equal({"Setting"}, ClickClosingMessageBoxes(AddressOf save.PerformClick))
@@ -83,9 +87,7 @@ Public Class MainFormTests
 
     <Fact>
     Public Sub AddDialogRefusesWhatItCannotSave()
-        Dim blocker = Path.Combine(_folder, "file")
-        File.WriteAllText(blocker, "")
-        Using dialog As New DownloadDialog(Nothing, Path.Combine(blocker, "sub"))
+        Using dialog As New DownloadDialog(Nothing, UnmakeableFolder())
             Dim text = Function(name As String) DirectCast(GetType(DownloadDialog).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(dialog), Windows.Forms.TextBox)
             Dim save = DirectCast(dialog.AcceptButton, Windows.Forms.Button)
             dialog.Show()
