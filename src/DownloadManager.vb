@@ -266,14 +266,13 @@ Public Class DownloadManager
     ''' the last download ends.
     ''' </summary>
     Private Async Function DispatchQueuedDownloadsAsync() As Task
+        ' A stopped manager starts nothing until Start creates the timer again.
+        If _dispatchTimer Is Nothing Then
+            Return
+        End If
         ' A pass that is already running makes this call return immediately instead of waiting.
         ' Any work it skips is picked up by the next tick, at most 1.5 seconds later.
         If Interlocked.Exchange(_isDispatching, 1) = 1 Then
-            Return
-        End If
-        ' A stopped manager starts nothing until Start creates the timer again.
-        If _dispatchTimer Is Nothing Then
-            Interlocked.Exchange(_isDispatching, 0)
             Return
         End If
 
@@ -358,7 +357,7 @@ Public Class DownloadManager
 
             ' Progress is forced to 100. If the server never reported a length, the byte count
             ' falls back to the count stored during the transfer.
-            Await PersistRuntimeStateAsync(item.Id, DownloadStatus.Completed, probe.TotalBytes.GetValueOrDefault(Await GetDownloadedBytesAsync(item.Id)), probe.TotalBytes, 100, item.SupportsResume, item.Segments, String.Empty)
+            Await PersistRuntimeStateAsync(item.Id, DownloadStatus.Completed, If(probe.TotalBytes, Await GetDownloadedBytesAsync(item.Id)), probe.TotalBytes, 100, item.SupportsResume, item.Segments, String.Empty)
         Catch ex As OperationCanceledException
             wasCanceled = True
         Catch ex As Exception
