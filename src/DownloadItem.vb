@@ -1,5 +1,3 @@
-Imports System
-
 ''' <summary>
 ''' Holds one download's stored fields, and exposes read-only text properties that are worked out
 ''' from those fields each time they are read.

@@ -1,4 +1,3 @@
-Imports System.ComponentModel
 Imports System.Net
 Imports System.Net.Http
 Imports System.Net.Http.Headers

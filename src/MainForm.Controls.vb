@@ -1,12 +1,6 @@
 Imports System.IO
 
 Partial Public Class MainForm
-    Inherits System.Windows.Forms.Form
-
-#Region "UI Controls"
-
-#End Region
-
 #Region "Grid Configuration"
     ''' <summary>
     ''' Columns are built by hand and bound by DataPropertyName, so each name must match a property

@@ -1,15 +1,4 @@
-Imports Microsoft.Data.Sqlite
-Imports Microsoft.Web.WebView2.WinForms
-Imports Svg
-Imports WinColor = System.Drawing.Color
-Imports WinPoint = System.Drawing.Point
-Imports WinSize = System.Drawing.Size
-Imports WinRect = System.Drawing.Rectangle
-Imports WinPadding = System.Windows.Forms.Padding
-
 Partial Public Class MainForm
-    Inherits Form
-
     ''' <summary>
     ''' Handles the main window's download actions. Each selection handler gets ids from
     ''' GetSelectedIds, shows an information box and stops if there are none, passes the ids to

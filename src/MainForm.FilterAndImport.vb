@@ -1,6 +1,4 @@
 Partial Public Class MainForm
-    Inherits Form
-
     ' ── Filter / paging events ────────────────────────────────────────────────
 
     Private Async Sub FilterChanged(sender As Object, e As EventArgs)

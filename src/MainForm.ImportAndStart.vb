@@ -2,8 +2,6 @@ Imports System.IO
 Imports System.Threading
 
 Partial Public Class MainForm
-    Inherits Form
-
     ''' <summary>
     ''' Reads the chosen CSV, finds the url column (and an optional name column) from the first row,
     ''' and turns each usable row into a download item. The items are saved in one bulk insert only

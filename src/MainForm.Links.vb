@@ -1,8 +1,6 @@
 Imports System.IO
 
 Partial Public Class MainForm
-    Inherits Form
-
 #Region "BusinessLogic"
     ''' <summary>
     ''' Returns at once without a repository or while another refresh runs; in that case a true

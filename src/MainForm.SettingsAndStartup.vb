@@ -1,8 +1,6 @@
 Imports System.IO
 
 Partial Public Class MainForm
-    Inherits Form
-
     ''' <summary>
     ''' Highlights the panel of the chosen filter and clears the rest, so exactly one panel is
     ''' shaded when the name matches a key and none when it does not.

@@ -1,6 +1,4 @@
-Imports System.ComponentModel
 Imports System.IO
-Imports Microsoft.Web.WebView2.Core
 
 Partial Public Class MainForm
     Inherits Form
