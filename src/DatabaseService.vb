@@ -530,8 +530,7 @@ CREATE TABLE IF NOT EXISTS app_settings (
                     "@supportsResume, @segments, @scheduledAt, @errorMessage, @createdAt, @updatedAt);" &
                     "SELECT last_insert_rowid();"
                 FillItemParameters(command, item)
-                Dim result = Await command.ExecuteScalarAsync()
-                Return CLng(result)
+                Return CLng(Await command.ExecuteScalarAsync())
             End Using
         End Using
     End Function

@@ -181,7 +181,7 @@ Partial Public Class DownloadDialog
             Return
         End Try
 
-        ResultItem.Url = _urlTextBox.Text.Trim()
+        ResultItem.Url = normalizedUrl
         ' An empty file name is kept as an empty string.
         ResultItem.FileName = _fileNameTextBox.Text.Trim()
         ResultItem.OutputFolder = normalizedFolder

@@ -733,7 +733,7 @@ Public Class DownloadManager
             Return 0
         End If
 
-        Return Math.Min(100, (CDbl(downloaded) / CDbl(totalBytes.Value)) * 100)
+        Return Math.Min(100, downloaded / totalBytes.Value * 100)
     End Function
 
     ''' <summary>

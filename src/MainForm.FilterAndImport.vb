@@ -10,9 +10,8 @@ Partial Public Class MainForm
     End Sub
 
     Private Async Sub PageSizeChanged(sender As Object, e As EventArgs)
-        Dim s As String = _pageSizeCombo.SelectedItem?.ToString()
         ' If the selected text is missing or not a whole number, TryParse sets _pageSize to 0.
-        Integer.TryParse(s, _pageSize)
+        Integer.TryParse(_pageSizeCombo.SelectedItem?.ToString(), _pageSize)
         _pageIndex = 1
         _pendingRefresh = True
         Await ReloadAllAsync()

@@ -183,8 +183,6 @@ Partial Public Class MainForm
                 ' end the wait.
                 Await WaitForBatchCompletionAsync(batchIds, token)
             Next
-        Catch ex As OperationCanceledException
-            runError = ex
         Catch ex As Exception
             runError = ex
         End Try

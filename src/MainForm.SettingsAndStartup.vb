@@ -286,7 +286,7 @@ Partial Public Class MainForm
             _manager.Start()
             ' NumericUpDown throws if the value lies outside its Minimum and Maximum, which would
             ' land in the catch below.
-            _concurrencyNumeric.Value = CDec(_manager.GetMaxConcurrent())
+            _concurrencyNumeric.Value = _manager.GetMaxConcurrent()
 
             ' The enum value is used directly as the index, so the combo's items must be in the
             ' same order as the enum's values.

@@ -14,7 +14,7 @@ Partial Public Class MainForm
     Private ReadOnly _afterCompleteCombo As New ComboBox()
     Private ReadOnly _schedulePicker As New DateTimePicker()
 
-    ' ── New IDM-style UI controls ───────────────────────────
+    ' ── Cards, status bar and sidebar ───────────────────────
     'Stats panel cards
     Private ReadOnly _pageLabel As New Label()
     Private ReadOnly _totalCard As Label = BuildValueLabel()
@@ -92,8 +92,8 @@ Partial Public Class MainForm
     ''' </summary>
     Public Sub New()
         Text = "Basic Internet Download Manager"
-        Width = 1560 ' giữ nguyên kích thước ban đầu
-        Height = 920 ' giữ nguyên kích thước ban đầu
+        Width = 1560
+        Height = 920
         StartPosition = FormStartPosition.CenterScreen
         MinimumSize = New Size(1320, 760)
         ' The font is set before BuildLayout, so child controls that use the ambient font get
@@ -197,7 +197,6 @@ Partial Public Class MainForm
         }
         ' Scrolling is off, so the five filter items must fit inside the 220 px row.
         filterList.AutoScroll = False
-        Dim filterItemStack = filterList
         ' Clearing first means the dictionary holds only the panels built in this call.
         _sidebarFilterItems.Clear()
 
@@ -208,27 +207,27 @@ Partial Public Class MainForm
         ' The indexer overwrites an existing key where Add would throw, so a repeated build cannot
         ' fail here.
         _sidebarFilterItems("All") = allItem
-        filterItemStack.Controls.Add(allItem)
+        filterList.Controls.Add(allItem)
 
         Dim downloadingItem = BuildSidebarItem("Downloading", _sidebarDownloadingCount, Color.FromArgb(16, 185, 129), False, "download")
         AttachClickRecursive(downloadingItem, Sub(sender As Object, e As EventArgs) ApplySidebarFilter("Downloading"))
         _sidebarFilterItems("Downloading") = downloadingItem
-        filterItemStack.Controls.Add(downloadingItem)
+        filterList.Controls.Add(downloadingItem)
 
         Dim completedItem = BuildSidebarItem("Completed", _sidebarCompletedCount, Color.FromArgb(139, 92, 246), False, "check-circle")
         AttachClickRecursive(completedItem, Sub(sender As Object, e As EventArgs) ApplySidebarFilter("Completed"))
         _sidebarFilterItems("Completed") = completedItem
-        filterItemStack.Controls.Add(completedItem)
+        filterList.Controls.Add(completedItem)
 
         Dim queuedItem = BuildSidebarItem("Queued", _sidebarQueuedCount, Color.FromArgb(245, 158, 11), False, "clock")
         AttachClickRecursive(queuedItem, Sub(sender As Object, e As EventArgs) ApplySidebarFilter("Queued"))
         _sidebarFilterItems("Queued") = queuedItem
-        filterItemStack.Controls.Add(queuedItem)
+        filterList.Controls.Add(queuedItem)
 
         Dim failedItem = BuildSidebarItem("Failed", _sidebarFailedCount, Color.FromArgb(239, 68, 68), False, "x-circle")
         AttachClickRecursive(failedItem, Sub(sender As Object, e As EventArgs) ApplySidebarFilter("Failed"))
         _sidebarFilterItems("Failed") = failedItem
-        filterItemStack.Controls.Add(failedItem)
+        filterList.Controls.Add(failedItem)
 
         Dim searchSection As New FlowLayoutPanel() With {
             .Dock = DockStyle.Fill,
@@ -237,7 +236,6 @@ Partial Public Class MainForm
             .Padding = New Padding(0)
         }
         searchSection.AutoScroll = False
-        Dim searchStack = searchSection
 
         _searchTextBox.Width = 190
         _searchTextBox.Height = 34
@@ -248,8 +246,8 @@ Partial Public Class MainForm
         _searchTextBox.Font = New Font("Segoe UI", 9.5)
         _searchTextBox.Margin = New Padding(0)
 
-        searchStack.Controls.Add(BuildSectionLabel("SEARCH"))
-        searchStack.Controls.Add(_searchTextBox)
+        searchSection.Controls.Add(BuildSectionLabel("SEARCH"))
+        searchSection.Controls.Add(_searchTextBox)
 
         ' The handler is attached after the box is configured, and it runs on every text change,
         ' including each keystroke.
@@ -264,16 +262,15 @@ Partial Public Class MainForm
         ' Unlike the filter and search stacks, this one scrolls, because seven buttons can
         ' overflow the 400 px row.
         actionsSection.AutoScroll = True
-        Dim actionsStack = actionsSection
 
-        actionsStack.Controls.Add(BuildSectionLabel("ACTIONS"))
-        actionsStack.Controls.Add(BuildSidebarActionButton("Add", AddressOf AddDownloadClick, "plus-lg"))
-        actionsStack.Controls.Add(BuildSidebarActionButton("Edit", AddressOf EditDownloadClick, "pencil"))
-        actionsStack.Controls.Add(BuildSidebarActionButton("Delete", AddressOf DeleteSelectedClick, "trash"))
-        actionsStack.Controls.Add(BuildSidebarActionButton("Paste URL", AddressOf PasteUrlClick, "clipboard"))
-        actionsStack.Controls.Add(BuildSidebarActionButton("Import TXT", AddressOf ImportTextClick, "file-earmark-text"))
-        actionsStack.Controls.Add(BuildSidebarActionButton("Import CSV", AddressOf ImportCsvClick, "file-earmark-spreadsheet"))
-        actionsStack.Controls.Add(BuildSidebarActionButton("Setting", AddressOf SettingClick, "gear"))
+        actionsSection.Controls.Add(BuildSectionLabel("ACTIONS"))
+        actionsSection.Controls.Add(BuildSidebarActionButton("Add", AddressOf AddDownloadClick, "plus-lg"))
+        actionsSection.Controls.Add(BuildSidebarActionButton("Edit", AddressOf EditDownloadClick, "pencil"))
+        actionsSection.Controls.Add(BuildSidebarActionButton("Delete", AddressOf DeleteSelectedClick, "trash"))
+        actionsSection.Controls.Add(BuildSidebarActionButton("Paste URL", AddressOf PasteUrlClick, "clipboard"))
+        actionsSection.Controls.Add(BuildSidebarActionButton("Import TXT", AddressOf ImportTextClick, "file-earmark-text"))
+        actionsSection.Controls.Add(BuildSidebarActionButton("Import CSV", AddressOf ImportCsvClick, "file-earmark-spreadsheet"))
+        actionsSection.Controls.Add(BuildSidebarActionButton("Setting", AddressOf SettingClick, "gear"))
 
         ' Promo footer
         Dim promoFooter As New Panel() With {
