@@ -424,7 +424,7 @@ Partial Public Class MainForm
         _afterCompleteCombo.SelectedIndex = 0
         AddHandler _afterCompleteCombo.SelectedIndexChanged, AddressOf AfterCompleteChanged
 
-        ' --- Top row: Start, Start All, Pause, Resume, Stop All ---
+        ' --- Top row: the action buttons, Start to Refresh ---
         Dim actionRow As New FlowLayoutPanel() With {
             .Dock = DockStyle.Fill,
             .WrapContents = False,
@@ -519,12 +519,12 @@ Partial Public Class MainForm
         pagingRow.Controls.Add(_pageLabel)
         pagingRow.Controls.Add(_nextButton)
 
-        Dim topRow As New Panel() With {
+        Dim lowerRow As New Panel() With {
             .Dock = DockStyle.Fill,
             .BackColor = Color.White,
             .Margin = New Padding(0)
         }
-        topRow.Controls.Add(pagingRow)
+        lowerRow.Controls.Add(pagingRow)
 
         ' --- Beside the paging controls: the inputs with their captions, then the status line ---
         Dim fieldsRow As New TableLayoutPanel() With {
@@ -550,14 +550,14 @@ Partial Public Class MainForm
         _statusLabel.ForeColor = Color.FromArgb(55, 65, 81)
         _statusLabel.Font = New Font("Segoe UI", 9, FontStyle.Regular)
         fieldsRow.Controls.Add(_statusLabel, 5, 0)
-        topRow.Controls.Add(fieldsRow)
+        lowerRow.Controls.Add(fieldsRow)
         ' The filling row goes to the front of the docking order, so it takes what the paging
         ' controls docked on the left leave.
         fieldsRow.BringToFront()
 
         ' The action buttons go in the top row and the paging controls in the row below.
         bottom.Controls.Add(actionRow, 0, 0)
-        bottom.Controls.Add(topRow, 0, 1)
+        bottom.Controls.Add(lowerRow, 0, 1)
 
         bottomCard.Controls.Add(bottom)
         Return bottomCard
